@@ -80,10 +80,10 @@ Public Class Form1
             ElseIf InStr(f1(i), "_") Then
                 mmx = Split(f1(i), "_")(0)
                 mmy = Split(f1(i), "_")(1)
-                If ((mmx) < minx(l)) Then minx(l) = mmx
-                If ((mmx) > maxx(l)) Then maxx(l) = mmx
-                If ((mmy) < miny(l)) Then miny(l) = mmy
-                If ((mmy) > maxy(l)) Then maxy(l) = mmy
+                If (mmx < minx(l)) Then minx(l) = mmx
+                If (mmx > maxx(l)) Then maxx(l) = mmx
+                If (mmy < miny(l)) Then miny(l) = mmy
+                If (mmy > maxy(l)) Then maxy(l) = mmy
             End If
         Next
 
