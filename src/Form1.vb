@@ -267,7 +267,6 @@ exitsub:
     Private Sub putmap(ByVal mmpath As String)
         ' writes an OziExplorer Map Data File for the saved image
 
-        Dim mypath As String
         Dim extension As String
         Dim fname As String
         Dim dir As String
@@ -278,13 +277,12 @@ exitsub:
 
         Dim i As Integer
 
-        mypath = mmpath
         extension = "png"
         fname = System.IO.Path.GetFileNameWithoutExtension(mmpath)
         dir = System.IO.Path.GetDirectoryName(mmpath)
 
         fn = FreeFile()
-        FileOpen(fn, mypath, OpenMode.Output)
+        FileOpen(fn, mmpath, OpenMode.Output)
 
         PrintLine(fn, "OziExplorer Map Data File Version 2.2")
         PrintLine(fn, fname & "." & extension)
