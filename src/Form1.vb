@@ -272,7 +272,7 @@ exitsub:
         Dim dir As String
         Dim fn As Integer
         Dim s As String
-        Dim lang As Double
+        Dim minutes As Double
         Dim d As Double
 
         Dim i As Integer
@@ -313,10 +313,10 @@ exitsub:
             End If
 
             d = Math.Abs(lat(i))
-            lang = d - Int(d)
-            lang = lang * 60
+            minutes = d - Int(d)
+            minutes = minutes * 60
 
-            s = Replace(s, "eee", lformat(lang, "00.000000"))
+            s = Replace(s, "eee", lformat(minutes, "00.000000"))
 
             ' lon
             s = Replace(s, "ddd", Format(Int(Math.Abs(lon(i))), "##0"))
@@ -327,10 +327,10 @@ exitsub:
             End If
 
             d = Math.Abs(lon(i))
-            lang = d - Int(d)
-            lang = lang * 60
+            minutes = d - Int(d)
+            minutes = minutes * 60
 
-            s = Replace(s, "fff", lformat(lang, "00.000000"))
+            s = Replace(s, "fff", lformat(minutes, "00.000000"))
 
             PrintLine(fn, s)
         Next
