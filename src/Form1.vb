@@ -14,8 +14,8 @@ Public Class Form1
 
     Dim fp As Integer = 1
     Dim sfp As Integer
-    Dim f1(10000) As String
-    Dim f2(10000) As Integer
+    Dim entryname(10000) As String
+    Dim entryoffset(10000) As Integer
 
 
     Dim ll As Integer
@@ -69,17 +69,17 @@ Public Class Form1
         For i = 1 To s
             s1 = getstring()
             s2 = getstring()
-            f1(i) = s1
-            f2(i) = s2
-            If f1(i) = "@LEVEL" Then
+            entryname(i) = s1
+            entryoffset(i) = s2
+            If entryname(i) = "@LEVEL" Then
                 l = l + 1
                 minx(l) = 99999999
                 maxx(l) = -1
                 miny(l) = 99999999
                 maxy(l) = -1
-            ElseIf InStr(f1(i), "_") Then
-                mmx = Split(f1(i), "_")(0)
-                mmy = Split(f1(i), "_")(1)
+            ElseIf InStr(entryname(i), "_") Then
+                mmx = Split(entryname(i), "_")(0)
+                mmy = Split(entryname(i), "_")(1)
                 If (mmx < minx(l)) Then minx(l) = mmx
                 If (mmx > maxx(l)) Then maxx(l) = mmx
                 If (mmy < miny(l)) Then miny(l) = mmy
@@ -95,14 +95,14 @@ Public Class Form1
         For i = 1 To s - 1
             ProgressBar1.Value = i
 
-            If InStr(f1(i), "_") Then
+            If InStr(entryname(i), "_") Then
 
                 sfp = fp
-                fp = f2(i) + ll + 11 + Len(CStr(ll))
+                fp = entryoffset(i) + ll + 11 + Len(CStr(ll))
                 s1 = getstring()
 
-                mmx = Split(f1(i), "_")(0)
-                mmy = Split(f1(i), "_")(1)
+                mmx = Split(entryname(i), "_")(0)
+                mmy = Split(entryname(i), "_")(1)
 
                 ReDim bb(CInt(s1) - 1)
                 FileGet(filenoa, bb, fp)
@@ -132,12 +132,12 @@ Public Class Form1
 
                 FreeImage.Unload(dibb)
                 s = "xxxxxxxxxxxx"
-                FileGet(filenoa, s, f2(i) + ll + 13)
+                FileGet(filenoa, s, entryoffset(i) + ll + 13)
                 fp = sfp
 
-            ElseIf f1(i) = "V2LEVEL" Then
+            ElseIf entryname(i) = "V2LEVEL" Then
                 sfp = fp
-                fp = f2(i) + ll + 11 + Len(CStr(ll))
+                fp = entryoffset(i) + ll + 11 + Len(CStr(ll))
                 s1 = getstring()
                 s1 = getstring()
                 j = InStr(UCase(s1), "ID =")
@@ -146,7 +146,7 @@ Public Class Form1
                 level(l) = Mid(s1, j + 5, k - (j + 5))
                 fp = sfp
 
-            ElseIf f1(i) = "@LEVEL" Then
+            ElseIf entryname(i) = "@LEVEL" Then
 
                 If ((Not li = 0) And Not dib.IsNull) Then
 
