@@ -5,9 +5,12 @@ Public Class Form1Tests
 
     ' Form1 lowercases the archive's path, so the folder's path is lowercase
     Private ReadOnly folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "aqm2mobat-" & Guid.NewGuid().ToString("N"))).FullName
+    ' Mono's file dialog keeps its last folder under HOME, so each test starts with an empty one
+    Private ReadOnly home As String = Directory.CreateDirectory(folder & "-home").FullName
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Directory.Delete(folder, True)
+        Directory.Delete(home, True)
     End Sub
 
     <Fact>
@@ -60,6 +63,7 @@ Public Class Form1Tests
     Private Function Run(ParamArray answer As String()) As Boolean
         Dim start As New ProcessStartInfo("mono", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "aqm2mobat.exe")) With {.UseShellExecute = False, .WorkingDirectory = folder}
         start.EnvironmentVariables("MONO_IOMAP") = "all"
+        start.EnvironmentVariables("HOME") = home
         Using program = Process.Start(start)
             Try
                 Xdotool("mousemove --window " & WaitForWindow("Convert AQM to Mobile Atlas") & " 207 41 click 1")
